@@ -395,10 +395,11 @@ Public Class WorkflowPart
     Public controlFile As T4FIMcontrolFileClass
 
     ''' <summary>
-    ''' InitializeUpdate only runs on the enabled branch, so logging is created here; controlFile
-    ''' has not been set by InitializeUpdate on this path.
+    ''' InitializeUpdate only runs on the enabled branch, so controlFile and logging are created
+    ''' here.
     ''' </summary>
     Private Sub WorkflowDisabledCode(ByVal sender As System.Object, ByVal e As System.EventArgs)
+        controlFile = New T4FIMcontrolFileClass()
         logging = New LoggingClass(LogMessage, controlFile)
         logging.log("Activity disabled", LoggingClass.LoggingLevelEnum.Information)
     End Sub
@@ -786,12 +787,12 @@ Public Class WorkflowPart
             readReferenceAndAttributes.ActorId = mFIMserviceAccountGUID
             Dim theXpath() = mCurrentReferenceName.Split("/"c)
             Dim refAttribute As VELBERIO.FunctionEvaluator.ExpressionCompiler.VELBERIOParseExpressionClass.ExpressionParserNode = Me._exp.getVariable(theXpath(0))
-            ' The variable must be a reference so that its value is a Guid usable as the
-            ' ResourceId to read.
+            ' The variable must be a reference: a Guid from the request or the target's
+            ' UniqueIdentifier, whose Guid is the ResourceId to read.
             If refAttribute.ValueType <> AttributeTypeEnum.Reference Then
                 Throw New Exception(String.Format("Attribute {0} is not a reference attribute. Used in {1}", theXpath(0), Me._referenceExpression(1)))
             End If
-            readReferenceAndAttributes.ResourceId = refAttribute.value
+            readReferenceAndAttributes.ResourceId = If(TypeOf refAttribute.value Is Guid, refAttribute.value, refAttribute.value.GetGuid)
             Dim attributes(0) As String
             ' Only this one attribute is requested. mResourceAttributeName and
             ' mCurrentReferenceName carry the choice to codeSaveReferenceData, which runs after

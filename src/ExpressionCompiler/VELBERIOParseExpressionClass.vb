@@ -373,7 +373,7 @@ Namespace ExpressionCompiler
         ''' <remarks>
         ''' if this is changed take Exp1 etc should be checked!
         ''' </remarks>
-        Public Const OPERATOR_LIST As String = "-&+*/^=<>"
+        Public Const OPERATOR_LIST As String = "-&+*/^=<>!"
         ''' <summary>
         ''' isANOperator compares a template with this exact text, so changing it changes how
         ''' parseName classifies keyword names.
