@@ -1,0 +1,17 @@
+Imports VELBERIO.FunctionEvaluator
+
+''' <summary>
+''' A caller's extension: Greet(name) returns "Hello " and the name.
+''' </summary>
+Public Class GreetingExtension
+    Implements IT4FIMFunctionExtension
+
+    Public Function getInterface(logging As LoggingClass) As List(Of VELBERIOFunctionExtensionDescriptionClass) Implements IT4FIMFunctionExtension.getInterface
+        Return New List(Of VELBERIOFunctionExtensionDescriptionClass) From {New VELBERIOFunctionExtensionDescriptionClass With {.FunctionName = "Greet", .NumberOfParameters = 1}}
+    End Function
+
+    Public Sub execute(functionName As String, parameters() As Object, ByRef returnValue As Object, ByRef returnType As AttributeTypeEnum) Implements IT4FIMFunctionExtension.execute
+        returnValue = "Hello " & CStr(parameters(0))
+        returnType = AttributeTypeEnum.String
+    End Sub
+End Class
