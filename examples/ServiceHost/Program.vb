@@ -48,7 +48,7 @@ Public Module ServiceHostProgram
         input.Load(inputFile)
         Dim root As XmlElement = input.DocumentElement
 
-        Using key As RegistryKey = Registry.LocalMachine.CreateSubKey("System\CurrentControlSet\Services\FIMService")
+        Using key As RegistryKey = Registry.LocalMachine.CreateSubKey(ExpressionCompiler.VELBERIOParseExpressionClass.FIM_SERVICE_REGISTRY_PATH)
             For Each value As XmlAttribute In root.SelectSingleNode("Registry").Attributes
                 key.SetValue(value.Name, value.Value)
             Next
