@@ -4,7 +4,7 @@ set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 input=$(realpath "$1")
 html=$(realpath -m "${2:-form.html}")
-dotnet build "$here/PortalHost" -v q -nologo -clp:ErrorsOnly >&2
+dotnet build "$here/PortalHost" -v q -nologo -clp:ErrorsOnly >/dev/null || dotnet build "$here/PortalHost" -v q >&2
 mkdir -p "${FIM_FOLDER:-$here/../run}"
 cd "${FIM_FOLDER:-$here/../run}"
-exec mono "$here/PortalHost/bin/Debug/net48/PortalHost.exe" "$input" "$html"
+exec bash "$here/../stubs/with-standins.sh" mono "$here/PortalHost/bin/Debug/net48/PortalHost.exe" "$input" "$html"

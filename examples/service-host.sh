@@ -3,7 +3,7 @@
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 input=$(realpath "$1")
-dotnet build "$here/ServiceHost" -v q -nologo -clp:ErrorsOnly >&2
+dotnet build "$here/ServiceHost" -v q -nologo -clp:ErrorsOnly >/dev/null || dotnet build "$here/ServiceHost" -v q >&2
 mkdir -p "${FIM_FOLDER:-$here/../run}"
 cd "${FIM_FOLDER:-$here/../run}"
-exec mono "$here/ServiceHost/bin/Debug/net48/ServiceHost.exe" "$input"
+exec bash "$here/../stubs/with-standins.sh" mono "$here/ServiceHost/bin/Debug/net48/ServiceHost.exe" "$input"

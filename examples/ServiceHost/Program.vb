@@ -54,6 +54,12 @@ Public Module ServiceHostProgram
             Next
         End Using
 
+        ' The FIM project folder holds the SQL script that the code names for the unique-string table.
+        Dim script As String = "C:\FIMProject\VELBERIO_FE_SQL_-for-unique-name-generation.txt"
+        If Not IO.File.Exists(script) Then
+            IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VELBERIO_FE_SQL_-for-unique-name-generation.txt"), script)
+        End If
+
         ServiceStore.Resources.Clear()
         For Each node As XmlElement In root.SelectNodes("Resource")
             Dim resource As New ResourceType

@@ -10,6 +10,7 @@ Public Class ExpressionLanguageTests
 
     Public Sub New()
         TestFolder.Enter()
+        TestFolder.SetDatabaseServer(TestFolder.NO_DATABASE)
     End Sub
 
     Private Shared Function NewParser(Optional target As ResourceType = Nothing, Optional changes As Hashtable = Nothing) As VELBERIOParseExpressionClass

@@ -12,6 +12,7 @@ Public Class SettingsFormTests
 
     Public Sub New()
         TestFolder.Enter()
+        TestFolder.SetDatabaseServer(TestFolder.NO_DATABASE)
     End Sub
 
     ''' <summary>

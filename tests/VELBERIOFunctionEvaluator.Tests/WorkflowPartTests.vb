@@ -27,7 +27,7 @@ Public Class WorkflowPartTests
                                     Optional ByRef fault As Exception = Nothing) As SequentialWorkflow
         Dim input As String = String.Format(
             "<ServiceHost xmlns:xsi='http://www.w3.org/2001/XMLSchema-instance'>" &
-            "<Registry DatabaseServer='127.0.0.1,1' DatabaseName='FIMService' objectName='FIM\svc' ImagePath='C:\FIM\Service\Service.exe' />" &
+            "<Registry DatabaseServer='np:unreachable' DatabaseName='FIMService' objectName='FIM\svc' ImagePath='C:\FIM\Service\Service.exe' />" &
             "<Resource ObjectID='{0}' ObjectType='Person'><Attribute Name='DisplayName'>John &amp; Sons</Attribute>" &
             "<Attribute Name='FirstName'>John</Attribute><Attribute Name='LastName'>Smith</Attribute>" &
             "<Attribute Name='Manager' Type='Reference'>{1}</Attribute>" &
