@@ -10,16 +10,11 @@ Namespace System.Workflow.ComponentModel
     ''' A registered property key; values live in each activity's own table.
     ''' </summary>
     Public NotInheritable Class DependencyProperty
-        Public ReadOnly Property Name As String
-        Public ReadOnly Property PropertyType As Type
-
-        Private Sub New(name As String, propertyType As Type)
-            Me.Name = name
-            Me.PropertyType = propertyType
+        Private Sub New()
         End Sub
 
         Public Shared Function Register(name As String, propertyType As Type, ownerType As Type) As DependencyProperty
-            Return New DependencyProperty(name, propertyType)
+            Return New DependencyProperty
         End Function
     End Class
 

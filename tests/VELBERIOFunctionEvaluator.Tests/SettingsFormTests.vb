@@ -117,7 +117,7 @@ Public Class SettingsFormTests
     <Fact>
     Public Sub P7_TitleAddsTheControlTitle()
         Assert.Equal(UIpart.WF_TITLE, New UIpart().Title)
-        Assert.Equal("FenvaRa Function Evaluator v4.0.0.1: Account name", PostedPart("1").Title)
+        Assert.Equal(UIpart.WF_TITLE & ": Account name", PostedPart("1").Title)
         Dim untitled As UIpart = PostedPart("1")
         Dim posted As ActivitySettingsPartData = untitled.PersistSettings()
         posted("ControlTitle") = ""
