@@ -411,13 +411,13 @@ Namespace ExpressionCompiler
                     " Not(True = False) "), _
             New OperatorObject("Contains", SymbolTypes.Function, OpTypes.opContains, 2, _
                     "Returns true if the second string in contained in the first - e.g. Contains('First string to be searched','to be') returns True" & _
-                    "#Param:" & _
+                    "#Params:" & _
                     "#String in which to search" & _
                     "#String to search for", _
                     " Contains('searched string','search') "), _
              New OperatorObject("Replace", SymbolTypes.Function, OpTypes.opReplace, 3, _
                     "Replaces all occurances of a string with another string. - e.g. Replace('abcdab','ab',xy') returns 'xycdxy" & _
-                    "#Param:" & _
+                    "#Params:" & _
                     "#String in which to search" & _
                     "#String to search for" & _
                     "#Replacement string", _
@@ -1700,9 +1700,9 @@ Namespace ExpressionCompiler
                     End If
                     Dim str2 As String = item.description.Replace("Params:", "!")
                     Dim lst() As String = str2.Split("!")
-                    If lst.Length > 0 Then
+                    If lst.Length > 1 Then
                         Dim lst2() As String = lst(1).Split("#")
-                        If lst2.Length < paramNumber Then
+                        If lst2.Length <= paramNumber Then
                             str1 += "No description available for this parameter."
                             Return str1
                         End If
@@ -3207,6 +3207,7 @@ Namespace ExpressionCompiler
                     returnVal.value = (Left.value < Right.value)
                 Case OpTypes.opLessEqual
                     returnVal.ValueType = AttributeTypeEnum.Boolean
+                    convertToCommonType(Left, Right)
                     returnVal.value = (Left.value <= Right.value)
                 Case OpTypes.opGreaterThan
                     returnVal.ValueType = AttributeTypeEnum.Boolean
@@ -3256,7 +3257,7 @@ Namespace ExpressionCompiler
                     returnVal.value = convertToInt(Left).value ^ convertToInt(Right).value
                 Case OpTypes.opXor
                     returnVal.ValueType = AttributeTypeEnum.Integer
-                    returnVal.value = leftBranch.evaluateNow.toInteger Xor convertToInt(Right).value
+                    returnVal.value = leftBranch.evaluateNow.toInteger Xor Right.toInteger
                 Case OpTypes.opAnd
                     returnVal.ValueType = AttributeTypeEnum.Integer
                     ' Bitwise on Int64: 6 And 3 = 2, and True And True = -1 because booleans

@@ -40,6 +40,8 @@ Public Class ExpressionLanguageTests
         Assert.Equal("1", CStr(Eval("10 Mod 3")))
         Assert.Equal("3", CStr(Eval("1 Or 2")))
         Assert.Equal("5", CStr(Eval("6 Xor 3")))
+        Assert.Equal("-1", CStr(Eval("(1=1) Xor (1=2)")))
+        Assert.Equal("-6", CStr(Eval("5 Xor (1=1)")))
         Assert.Equal("2", CStr(Eval("6 And 3")))
         Assert.Equal("8", CStr(Eval("2 ^ 3")))
         Assert.Equal("3.5", CStr(Eval("7 / 2")))
@@ -76,6 +78,8 @@ Public Class ExpressionLanguageTests
         Assert.Equal("12a", CStr(Eval("12 & 'a'")))
         Assert.True(CBool(Eval("'5' = 5")))
         Assert.True(CBool(Eval("5 = '5'")))
+        Assert.Equal("False/True/False/True", CStr(Eval("('10' > 9) & '/' & ('10' <= 9) & '/' & ('10' >= 9) & '/' & ('10' < 9)")))
+        Assert.False(CBool(Eval("'abc' <= 5")))
         Assert.Equal("-1x", CStr(Eval("true & 'x'")))
         Assert.Contains("Unable to convert 'a' to an integer", EvalError("'a' + 1"))
         Assert.Contains("Unable to convert 'x' to an integer", EvalError("5 = 'x'"))
@@ -243,6 +247,10 @@ Public Class ExpressionLanguageTests
         Assert.Equal("Left: Number of chracters", parser.getParameterName("Left", 2))
         Assert.Equal("Left: Too many parameters for this function", parser.getParameterName("Left", 3))
         Assert.Equal("GUID: Takes no parameters", parser.getParameterName("GUID", 1))
+        Assert.Equal("Contains: String in which to search", parser.getParameterName("Contains", 1))
+        Assert.Equal("Replace: Replacement string", parser.getParameterName("Replace", 3))
+        Assert.Equal("InList: No description available for this parameter", parser.getParameterName("InList", 1))
+        Assert.Equal("AppendValueToList: No description available for this parameter.", parser.getParameterName("AppendValueToList", 2))
         Assert.Equal("xyz: Unknown function", parser.getParameterName("xyz", 1))
     End Sub
 
