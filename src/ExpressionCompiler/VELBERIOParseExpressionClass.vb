@@ -1696,7 +1696,7 @@ Namespace ExpressionCompiler
                     End If
                     ' Variable-arity functions always show the first segment after "Params:".
                     If item.Parameters < 0 Then 'it's a variable number of parameters
-                        paramNumber = 0
+                        paramNumber = 1
                     End If
                     Dim str2 As String = item.description.Replace("Params:", "!")
                     Dim lst() As String = str2.Split("!")

@@ -251,6 +251,7 @@ Public Class ExpressionLanguageTests
         Assert.Equal("Replace: Replacement string", parser.getParameterName("Replace", 3))
         Assert.Equal("InList: No description available for this parameter", parser.getParameterName("InList", 1))
         Assert.Equal("AppendValueToList: No description available for this parameter.", parser.getParameterName("AppendValueToList", 2))
+        Assert.Equal("GenerateUniqueString: ID of identity that owns the account, may be blank", parser.getParameterName("GenerateUniqueString", 2))
         Assert.Equal("xyz: Unknown function", parser.getParameterName("xyz", 1))
     End Sub
 
