@@ -30,10 +30,11 @@ Imports Microsoft.ResourceManagement.Automation.ObjectModel
     ''' </summary>
     ''' <param name="exportObjectDetails">Retrieved object from MIM Service</param>
     ''' <param name="attribueName">Attribute to find</param>
+    ''' <param name="required">OPTIONAL: when False, a missing attribute gives Nothing instead of throwing</param>
     ''' <returns>The value of the attribute requested</returns>
     ''' <remarks></remarks>
-    Private Function getAttribute(ByVal exportObjectDetails As ResourceManagementObject, ByVal attribueName As String) As String
-        ' An attribute that is present but holds Nothing is treated as missing and throws below.
+    Private Function getAttribute(ByVal exportObjectDetails As ResourceManagementObject, ByVal attribueName As String, Optional ByVal required As Boolean = True) As String
+        ' An attribute that is present but holds Nothing is treated as missing.
         Dim result As String = Nothing
         For Each thisAttribute As ResourceManagementAttribute In exportObjectDetails.ResourceManagementAttributes
             ' Attribute names match case-insensitively, so "DisplayName" and "displayname" are the
@@ -43,7 +44,7 @@ Imports Microsoft.ResourceManagement.Automation.ObjectModel
                 Exit For
             End If
         Next
-        If result Is Nothing Then
+        If result Is Nothing And required Then
             Throw New System.Exception(String.Format("Could not find attribute called '{0}'.", attribueName))
         End If
         Return result
@@ -54,7 +55,7 @@ Imports Microsoft.ResourceManagement.Automation.ObjectModel
     ''' </summary>
     ''' <param name="objectTypeName">Object's type name</param>
     ''' <param name="srchAttributeName">Attribute name to search for</param>
-    ''' <param name="srchAttributeValue">The value of the search attribute required (must match exactly)</param>
+    ''' <param name="srchAttributeValue">The value of the search attribute required (matched without regard to case)</param>
     ''' <param name="returnAttributeName">Attribute name's value to return</param>
     ''' <returns>Value of the return attribute name or throws an exception on failure</returns>
     ''' <remarks></remarks>
@@ -68,10 +69,10 @@ Imports Microsoft.ResourceManagement.Automation.ObjectModel
         _exportConfig.CustomConfig = exportedObjects
         For Each exportObject As ObjectModel.ExportObject In _exportConfig.Invoke()
             Dim exportData As ResourceManagementObject = exportObject.ResourceManagementObject
-            ' Every exported object must carry srchAttributeName, or getAttribute throws and the
-            ' whole search stops. Only the stored value is lower-cased; srchAttributeValue is
-            ' compared as given.
-            If getAttribute(exportData, srchAttributeName).ToLower = srchAttributeValue Then
+            ' An object without srchAttributeName is passed over. Both values are lower-cased, so
+            ' the match ignores case.
+            Dim srchValue As String = getAttribute(exportData, srchAttributeName, False)
+            If srchValue IsNot Nothing AndAlso srchValue.ToLower = srchAttributeValue.ToLower Then
                 ' The first match wins; later objects with the same search value are not looked
                 ' at.
                 result = getAttribute(exportData, returnAttributeName)
@@ -116,9 +117,11 @@ Imports Microsoft.ResourceManagement.Automation.ObjectModel
                 End Select
                 If objectDisplayName IsNot Nothing And objectGUID IsNot Nothing Then Exit For
             Next
-            ' Hashtable.Add throws on a duplicate display name, and on an object with no
-            ' DisplayName, because the key is then Nothing.
-            results.Add(objectDisplayName, objectGUID)
+            ' An object with no DisplayName cannot be a key and is left out; of objects sharing a
+            ' display name, the first is kept.
+            If objectDisplayName IsNot Nothing AndAlso Not results.ContainsKey(objectDisplayName) Then
+                results.Add(objectDisplayName, objectGUID)
+            End If
         Next
         Return results
     End Function

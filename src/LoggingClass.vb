@@ -84,8 +84,7 @@ Imports System.Threading
                     System.IO.Directory.CreateDirectory("C:\FIMProject\logs\")
                 End If
 
-                ' "hh" is a 12-hour clock with no AM/PM, so 01:00 and 13:00 both print as 01.
-                System.IO.File.AppendAllText(logFileName, String.Format("{0} {1}-{2}: {3}" & vbCrLf, Now.ToString("yyyy-MM-dd hh:mm:ss"), "FenvaRa Function Evaluator v4.0.0.1", LogMessage, message))
+                System.IO.File.AppendAllText(logFileName, String.Format("{0} {1}-{2}: {3}" & vbCrLf, Now.ToString("yyyy-MM-dd HH:mm:ss"), "FenvaRa Function Evaluator v4.0.0.1", LogMessage, message))
 
             Catch ex As System.Exception
                 Try
@@ -93,14 +92,15 @@ Imports System.Threading
                     EventLog1 = New System.Diagnostics.EventLog()
                     'log the error in the event viewer
                     System.Diagnostics.EventLog.WriteEntry("FenvaRa Function Evaluator v4.0.0.1", String.Format("Problem writing to the log file '{0}' - {1}", logFileName, ex.Message), EventLogEntryType.Error)
-                    ' After the event log entry, the original exception still reaches the caller.
-                    Throw
                 Catch ex2 As Exception
-                    Throw
+                    ' A failure to write the event log must not replace the original exception.
                 End Try
+                ' After the event log entry, the original exception still reaches the caller.
+                Throw
 
             Finally
                 If mutexAcquired Then thisMutex.ReleaseMutex()
+                If thisMutex IsNot Nothing Then thisMutex.Close()
             End Try
 
         End If
@@ -115,7 +115,7 @@ Imports System.Threading
     ''' <remarks></remarks>
     Public Shared Sub logDataWithoutMutex(ByVal fileName As String, ByVal message As String)
         ' The control file class calls this from its catch block while it holds its own mutex.
-        System.IO.File.AppendAllText(fileName, String.Format("{0}: {1}" & vbCrLf, Now.ToString("yyyy-MM-dd hh:mm:ss"), message))
+        System.IO.File.AppendAllText(fileName, String.Format("{0}: {1}" & vbCrLf, Now.ToString("yyyy-MM-dd HH:mm:ss"), message))
     End Sub
 
 

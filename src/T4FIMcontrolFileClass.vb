@@ -106,6 +106,7 @@ Imports System.Xml
             Throw
         Finally
             If mutexAcquired Then thisMutex.ReleaseMutex()
+            If thisMutex IsNot Nothing Then thisMutex.Close()
         End Try
     End Function
 

@@ -561,10 +561,13 @@ Public Class WorkflowPart
                 If Not paraElem.SelectSingleNode("PropertyName") Is Nothing Then
                     Dim Attribute As String = paraElem.SelectSingleNode("PropertyName").InnerText
                     Dim AttributeLower As String = Attribute.ToLower
-                    ' A Mode, when present, overrides the add set for a Create. Any Mode outside
-                    ' the four listed is logged and aborts the whole read.
+                    ' A Mode, when present, overrides the add set for a Create; any other
+                    ' operation starts from none. Any Mode outside the four listed is logged and
+                    ' aborts the whole read.
                     If paraElem.SelectSingleNode("Operation").InnerText.ToLower = "create" Then
                         modificationType = RequestUpdate.modificationTypeEnum.add
+                    Else
+                        modificationType = RequestUpdate.modificationTypeEnum.none
                     End If
                     If Not paraElem.SelectSingleNode("Mode") Is Nothing Then
                         Select Case paraElem.SelectSingleNode("Mode").InnerText.ToLower
@@ -606,7 +609,7 @@ Public Class WorkflowPart
                                 Dim theTime() As String = svalue.Split("."c)
                                 Dim Timestr As String = theTime(0)
                                 attributeType = AttributeTypeEnum.DateTime
-                                Dim dateTimeValue As DateTime = DateTime.ParseExact(Timestr, "yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat)
+                                Dim dateTimeValue As DateTime = DateTime.ParseExact(Timestr, "yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture.DateTimeFormat)
                                 value = dateTimeValue
                             Case Is = "xsd:string"
                                 attributeType = AttributeTypeEnum.String
@@ -642,7 +645,12 @@ Public Class WorkflowPart
         Catch ex As Exception
             Dim msg = String.Format("Exception detected: '{0}' {1}", ex.Message, ex.StackTrace)
             Dim evl = New EventLog
-            EventLog.WriteEntry("FenvaRa Function Evaluator v4.0.0.1", msg, EventLogEntryType.Error)
+            Try
+                ' A failure to write the event log is swallowed so it cannot replace the
+                ' exception being reported.
+                EventLog.WriteEntry("FenvaRa Function Evaluator v4.0.0.1", msg, EventLogEntryType.Error)
+            Catch ex2 As Exception
+            End Try
             logging.log(msg, LoggingClass.LoggingLevelEnum.Errors)
             ' Throw without an argument rethrows with the original stack trace, so the fault
             ' handler sees the same exception.
@@ -856,17 +864,17 @@ Public Class WorkflowPart
                 End If
 
                 ' The result counts as multi-valued only when its runtime type is exactly List(Of
-                ' String). Any other type, including other list types, takes the single-value
-                ' branch below.
-                If _result.GetType.ToString.ToLower = "system.collections.generic.list`1[system.string]" Then
+                ' String). Any other type, including other list types and Nothing, takes the
+                ' single-value branch below.
+                If _result IsNot Nothing AndAlso _result.GetType.ToString.ToLower = "system.collections.generic.list`1[system.string]" Then
                     'We are handling a multivalue attribute
                     'We must do two loops:
                     'First to compare result list and target list and then add all result items that are not members, to the update list.
                     'Second to compare the target list and add the objects of the target list that are not present in the result list to the update list.
                     Me.updateTarget.UpdateParameters = Nothing
-                    ' When this list is Nothing, every result item becomes an Insert and nothing
-                    ' is removed.
-                    Dim targetList As List(Of String) = CType(readTarget.Resource.Item(destAttributeName), System.Collections.Generic.List(Of String))
+                    ' When this list is Nothing, or the target was not read, every result item
+                    ' becomes an Insert and nothing is removed.
+                    Dim targetList As List(Of String) = If(readTarget.Resource Is Nothing, Nothing, CType(readTarget.Resource.Item(destAttributeName), System.Collections.Generic.List(Of String)))
                     Dim targetAttributes() As UpdateRequestParameter = Nothing
                     Dim rndx As Integer = -1
                     ' Both passes compare case-insensitively, so "Sales" and "sales" are the same
@@ -931,9 +939,11 @@ Public Class WorkflowPart
 
     ''' <summary>
     ''' Returns the property name with the casing used in the target resource; when none matches,
-    ''' destName comes back unchanged. readTarget.Resource must already be loaded.
+    ''' or the target was not read (a Create without action workflow instances), destName comes
+    ''' back unchanged.
     ''' </summary>
     Private Function lookupName(ByVal destName As String) As String
+        If readTarget.Resource Is Nothing Then Return destName
         For Each key As String In readTarget.Resource.ResourceProperties.Keys
             If key.ToLower = destName.ToLower Then
                 Return key

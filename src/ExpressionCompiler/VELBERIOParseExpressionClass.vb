@@ -160,8 +160,11 @@ Namespace ExpressionCompiler
             ' The whole text must be consumed; any other symbol left at the end makes Exp1 throw.
             allExpectedSymbolsSoFar.Add(SymbolTypes.EndOfString)
             Try
-                ' Empty or whitespace-only text returns Nothing instead of a tree.
-                Return Exp1(allExpectedSymbolsSoFar)
+                ' Empty or whitespace-only text returns Nothing instead of a tree. The root
+                ' carries the text, so expressionStr and ToString also read it from the tree.
+                Dim tree As VELBERIOParseExpressionClass = Exp1(allExpectedSymbolsSoFar)
+                If tree IsNot Nothing Then tree.mInputStream = mInputStream
+                Return tree
             Catch ex As Exception
                 Dim errorMessage As String = ""
                 errorMessage = "Error: " + ex.Message + vbCrLf
@@ -278,6 +281,8 @@ Namespace ExpressionCompiler
                         Return tmp.ToString
                     Case FunctionEvaluator.AttributeTypeEnum.Boolean
                         Return IIf(value, "true", "false")
+                    Case FunctionEvaluator.AttributeTypeEnum.DateTime
+                        Return CDate(value).ToString(DATE_FORMAT)
                     Case FunctionEvaluator.AttributeTypeEnum.List
                         Dim list As IList(Of String) = value
                         Dim str As String = ""
@@ -1532,15 +1537,15 @@ Namespace ExpressionCompiler
                         End Try
                         Dim found As Integer = 0
                         For Each t1 As Type In assembly.GetExportedTypes
-                            If t1.GetInterface("VELBERIO.ExtensionFunction.IT4FIMFunctionExtension") IsNot Nothing Then
+                            If t1.GetInterface(GetType(IT4FIMFunctionExtension).FullName) IsNot Nothing Then
                                 found = 1
+                                newName = assembly.CreateInstance(t1.FullName)
+                                Exit For
                             End If
-                            newName = assembly.CreateInstance(t1.FullName)
                         Next
                         If newName IsNot Nothing Then
-                            ' The cast fails when the created object does not implement
-                            ' IT4FIMFunctionExtension. That failure is logged by the per-file
-                            ' handler below.
+                            ' Only the first exported type that implements IT4FIMFunctionExtension
+                            ' is created; other exported types are left alone.
                             Dim funExtension As IT4FIMFunctionExtension = newName
                             Dim newOperators As List(Of VELBERIOFunctionExtensionDescriptionClass)
                             If mWorkflowPart Is Nothing Then
@@ -2758,7 +2763,7 @@ Namespace ExpressionCompiler
                             Throw New Exception(String.Format("Problem using xpath filter '{0}' from file '{1}' - {2}", params(2), fileName, ex.Message))
                         End Try
                         If node1 Is Nothing Then
-                            Throw New Exception(String.Format("Xpath filter '{0}'or '{1}' from file '{1}' returned nothing", params(1), params(2), fileName))
+                            Throw New Exception(String.Format("Xpath filter '{0}'or '{1}' from file '{2}' returned nothing", params(1), params(2), fileName))
                         End If
                     End If
                     ' Takes the InnerText of the first matching node; an attribute node gives its

@@ -51,6 +51,7 @@ Public Class ExpressionLanguageTests
         Assert.True(CBool(Eval("false OrElse true")))
         Assert.True(CBool(Eval("Not(1 = 2)")))
         Assert.False(CBool(Eval("Not(true)")))
+        Assert.Equal("1 + 2 * 3", NewParser().ParseExpression("1 + 2 * 3", False).ToString)
     End Sub
 
     <Fact>

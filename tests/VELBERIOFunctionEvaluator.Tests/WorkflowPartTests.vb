@@ -68,6 +68,14 @@ Public Class WorkflowPartTests
         Return ServiceStore.Resources(New Guid(JOHN_ID))
     End Function
 
+    Private Shared Function OtherPerson(displayName As String) As ResourceType
+        Dim person As New ResourceType
+        person("ObjectID") = New Microsoft.ResourceManagement.WebServices.UniqueIdentifier(Guid.NewGuid)
+        person("ObjectType") = "Person"
+        If displayName IsNot Nothing Then person("DisplayName") = displayName
+        Return person
+    End Function
+
     Private Shared Function TraceText() As String
         Dim name As String = String.Format("C:\FIMProject\logs\{0}-trace.txt", Now.ToString("yyyy-MM-dd"))
         Return If(IO.File.Exists(name), IO.File.ReadAllText(name), "")
@@ -195,8 +203,12 @@ Public Class WorkflowPartTests
         TestFolder.WriteFile("C:\FIMProject\VELBERIO.FunctionExtensions.xml", "<VELBERIO><Extension>TestExtension.dll</Extension></VELBERIO>")
         IO.File.SetLastWriteTime("C:\FIMProject\VELBERIO.FunctionExtensions.xml", Now.AddMinutes(-1))
         Assert.Equal("Hello John", RunToWorkflowData("Greet(FirstName)"))
-        TestFolder.WriteFile("C:\FIMProject\VELBERIO.FunctionExtensions.xml", "<VELBERIO />")
+        ' A result of nothing is written to the target too: it clears the attribute.
         Dim fault As Exception = Nothing
+        RunHost("Greet('')", "Target", "FirstName", fault:=fault)
+        Assert.Null(fault)
+        Assert.Null(John()("FirstName"))
+        TestFolder.WriteFile("C:\FIMProject\VELBERIO.FunctionExtensions.xml", "<VELBERIO />")
         RunHost("Greet(FirstName)", "WorkflowData", "result", fault:=fault)
         Assert.StartsWith("Error: Unknown function: Greet", fault.Message)
     End Sub
@@ -204,7 +216,15 @@ Public Class WorkflowPartTests
     <Fact>
     Public Sub L13_ReadDataAndObjectsThroughTheAutomationExport()
         Assert.Equal("mary@x.com", RunToWorkflowData("ReadData('Person', 'DisplayName', 'mary jones', 'Email')"))
-        Dim objects As Hashtable = New GetDataFromFIMClass().getObjects("Person")
+        ' Mary comes after a Person without a DisplayName and before a second Mary Jones.
+        Dim maryJones As ResourceType = ServiceStore.Resources(New Guid(MARY))
+        ServiceStore.Resources.Remove(New Guid(MARY))
+        ServiceStore.Resources(Guid.NewGuid) = OtherPerson(Nothing)
+        ServiceStore.Resources(New Guid(MARY)) = maryJones
+        ServiceStore.Resources(Guid.NewGuid) = OtherPerson("Mary Jones")
+        Dim data As New GetDataFromFIMClass()
+        Assert.Equal("mary@x.com", data.readData("Person", "DisplayName", "Mary Jones", "Email"))
+        Dim objects As Hashtable = data.getObjects("Person")
         Assert.Equal(MARY, objects("Mary Jones"))
         Assert.Equal(2, objects.Count)
         Dim fault As Exception = Nothing
