@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' The control file that sets the logging level, and the trace log that obeys it (job S9's parts).
+''' The control file that sets the logging level, and the trace log that obeys it.
 ''' </summary>
 Public Class ControlFileAndLoggingTests
 

@@ -3,8 +3,9 @@ Imports Microsoft.IdentityManagement.WebUI.Controls
 Imports VELBERIO.FunctionEvaluator.ExpressionCompiler
 
 ''' <summary>
-''' Jobs L11, L12 and P2's destination check, against the SQL Server stand-in (signed in through the
-''' Kerberos stand-in) that stubs/with-standins.sh starts with stubs/SqlServer/attributes.txt.
+''' Attribute names, unique strings and the form's destination check, against the SQL Server
+''' stand-in (signed in through the Kerberos stand-in) that stubs/with-standins.sh starts with
+''' stubs/SqlServer/attributes.txt.
 ''' </summary>
 Public Class DatabaseTests
 
@@ -29,7 +30,7 @@ Public Class DatabaseTests
     End Function
 
     <Fact>
-    Public Sub L11_UnknownAttributeNamesAreParseErrors()
+    Public Sub UnknownAttributeNamesAreParseErrors()
         Assert.NotNull(Parse("FirstName & Manager/DisplayName"))
         Assert.Contains("Unknown variable: Nickname", ParseError("FirstName & Nickname"))
         Assert.Contains("Unknown variable: Nickname in Manager/Nickname", ParseError("Manager/Nickname"))
@@ -39,7 +40,7 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub P2_TargetDestinationMustBeAKnownAttribute()
+    Public Sub TargetDestinationMustBeAKnownAttribute()
         Dim posted As New ActivitySettingsPartData
         posted("Enabled") = "True"
         posted("FunctionText") = "FirstName"
@@ -59,7 +60,7 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub L12_GenerateUniqueStringClaimsTheFirstFreeCandidate()
+    Public Sub GenerateUniqueStringClaimsTheFirstFreeCandidate()
         Dim stringType As String = Guid.NewGuid.ToString("N")
         Assert.Equal("jsmith", Unique("1001", stringType, "'jsmith{0}'"))
         Assert.Equal("jsmith1", Unique("1002", stringType, "'jsmith{0}'"))

@@ -3,7 +3,7 @@ Imports Microsoft.ResourceManagement.WebServices.WSResourceManagement
 Imports VELBERIO.FunctionEvaluator.ExpressionCompiler
 
 ''' <summary>
-''' Jobs L1-L9: the expression language as a caller uses it, ParseExpression(text, False) then
+''' The expression language as a caller uses it, ParseExpression(text, False) then
 ''' evaluate, without a database (any name is accepted).
 ''' </summary>
 Public Class ExpressionLanguageTests
@@ -33,7 +33,7 @@ Public Class ExpressionLanguageTests
     End Function
 
     <Fact>
-    Public Sub L1_OperatorsNumbersStringsAndBooleans()
+    Public Sub OperatorsNumbersStringsAndBooleans()
         Assert.Equal("7", CStr(Eval("1 + 2 * 3")))
         Assert.Equal("31", CStr(Eval("0x1F")))
         Assert.Equal("a""b'1", CStr(Eval("'a""b' & ""'"" & 1")))
@@ -88,7 +88,7 @@ Public Class ExpressionLanguageTests
     End Sub
 
     <Fact>
-    Public Sub L2_StringFunctions()
+    Public Sub StringFunctions()
         Assert.True(CBool(Eval("Contains('abcdef', 'cd')")))
         Assert.False(CBool(Eval("Contains('abcdef', 'CD')")))
         Assert.Equal("xcdx", CStr(Eval("Replace('abcdab', 'ab', 'x')")))
@@ -121,7 +121,7 @@ Public Class ExpressionLanguageTests
     End Sub
 
     <Fact>
-    Public Sub L3_Dates()
+    Public Sub Dates()
         Dim now As DateTime = CDate(Eval("Now()"))
         Assert.InRange(now, DateTime.UtcNow.AddSeconds(-5), DateTime.UtcNow.AddSeconds(1))
         Assert.Equal("2009-06-12", CStr(Eval("FormatDate(ConvertToDate('2009.06.12', 'yyyy.MM.dd'), 'yyyy-MM-dd')")))
@@ -147,7 +147,7 @@ Public Class ExpressionLanguageTests
     End Sub
 
     <Fact>
-    Public Sub L4_Lists()
+    Public Sub Lists()
         Assert.True(CBool(Eval("InList(proxyAddresses, 'SMTP:JOHN@x.com', true)", Person())))
         Assert.False(CBool(Eval("InList(proxyAddresses, 'SMTP:JOHN@x.com', false)", Person())))
         Assert.Equal({"smtp:js@x.com", "smtp:JOHN@x.com"}, CType(Eval("AppendValueToList(proxyAddresses, 'smtp:JOHN@x.com')", Person()), List(Of String)).ToArray)
@@ -163,7 +163,7 @@ Public Class ExpressionLanguageTests
     End Sub
 
     <Fact>
-    Public Sub L5_ControlFunctions()
+    Public Sub ControlFunctions()
         Assert.Equal("yes", CStr(Eval("If(1 = 1, 'yes', Error('not chosen'))")))
         Assert.Equal("no", CStr(Eval("If(1 = 2, Error('not chosen'), 'no')")))
         Assert.Equal("employeeID missing", EvalError("Error('employeeID missing')"))
@@ -174,7 +174,7 @@ Public Class ExpressionLanguageTests
     End Sub
 
     <Fact>
-    Public Sub L5_IsPresentFollowsTheRequest()
+    Public Sub IsPresentFollowsTheRequest()
         Dim changes As New Hashtable
         changes("firstname") = New WorkflowPart.RequestUpdate("FirstName", WorkflowPart.RequestUpdate.modificationTypeEnum.delete, AttributeTypeEnum.String, "")
         changes("lastname") = New WorkflowPart.RequestUpdate("LastName", WorkflowPart.RequestUpdate.modificationTypeEnum.add, AttributeTypeEnum.String, "Smith")
@@ -184,7 +184,7 @@ Public Class ExpressionLanguageTests
     End Sub
 
     <Fact>
-    Public Sub L6_CreatePassword()
+    Public Sub CreatePassword()
         Dim password As String = CStr(Eval("CreatePassword(true, true, true, true, false, '', 8)"))
         Assert.Matches("^(?=.*[a-z])(?=.*[A-Z])(?=.*[0-9])[a-zA-Z0-9]{8}$", password)
         Dim extra As String = VELBERIOParseExpressionClass.passwordGenerator.generate(True, False, False, True, False, "#", 6)
@@ -199,7 +199,7 @@ Public Class ExpressionLanguageTests
     End Sub
 
     <Fact>
-    Public Sub L7_LookupXML()
+    Public Sub LookupXML()
         TestFolder.WriteFile("C:\FIMProject\stores.xml", "<VELBERIO><store loc='London'>LON-DB1</store><store loc='*'>DEFAULT-DB</store></VELBERIO>")
         Assert.Equal("LON-DB1", CStr(Eval("LookupXML('stores.xml', ""//VELBERIO/store[@loc='London']"", ""//VELBERIO/store[@loc='*']"")")))
     End Sub
@@ -215,7 +215,7 @@ Public Class ExpressionLanguageTests
     End Sub
 
     <Fact>
-    Public Sub L8_SyntaxErrorsTellWhereTheyAre()
+    Public Sub SyntaxErrorsTellWhereTheyAre()
         Dim parser As VELBERIOParseExpressionClass = NewParser()
         Dim message As String = Assert.ThrowsAny(Of Exception)(Function() parser.ParseExpression("'x' & a/b/c+1", False)).Message
         Assert.StartsWith("Error: Attribute via a reference must be of the format referenceAttribute/attributeName: a/b/c", message)
@@ -242,7 +242,7 @@ Public Class ExpressionLanguageTests
     End Sub
 
     <Fact>
-    Public Sub L9_ParameterHelp()
+    Public Sub ParameterHelp()
         Dim parser As VELBERIOParseExpressionClass = NewParser()
         Assert.Equal("Left: String expression", parser.getParameterName("left", 1))
         Assert.Equal("Left: Number of chracters", parser.getParameterName("Left", 2))

@@ -4,7 +4,7 @@ Imports System.Web.UI.WebControls
 Imports Microsoft.IdentityManagement.WebUI.Controls
 
 ''' <summary>
-''' Jobs P1-P7: UIpart, the activity's settings form, used as the FIM Portal uses it.
+''' UIpart, the activity's settings form, used as the FIM Portal uses it.
 ''' </summary>
 Public Class SettingsFormTests
 
@@ -39,7 +39,7 @@ Public Class SettingsFormTests
     End Function
 
     <Fact>
-    Public Sub P1_TheFormShowsItsSevenRows()
+    Public Sub TheFormShowsItsSevenRows()
         Dim html As String = Rendered(PostedPart("FirstName"))
         Dim labels As String() = {"Enabled:", "Logging comment:", "Control title:", "Function:", "Destination type:", "Destination:", "<span>:</span>"}
         Dim positions As Integer() = labels.Select(Function(label) html.IndexOf(label)).ToArray
@@ -52,7 +52,7 @@ Public Class SettingsFormTests
     End Sub
 
     <Fact>
-    Public Sub P2_ValidateShowsTheParseResult()
+    Public Sub ValidateShowsTheParseResult()
         Dim good As UIpart = PostedPart("Tolower(FirstName)")
         Assert.True(good.ValidateInputs())
         Assert.Equal("Expression parsed wihout error", good.PersistSettings()("ErrorMessage"))
@@ -63,7 +63,7 @@ Public Class SettingsFormTests
     End Sub
 
     <Fact>
-    Public Sub P3_SaveGeneratesTheActivityWithTheFormsValues()
+    Public Sub SaveGeneratesTheActivityWithTheFormsValues()
         Dim activity As WorkflowPart = CType(PostedPart("Tolower(FirstName)", "Target").GenerateActivityOnWorkflow(Nothing), WorkflowPart)
         Assert.True(activity.WorkflowEnabled)
         Assert.Equal("form test", activity.LogMessage)
@@ -75,7 +75,7 @@ Public Class SettingsFormTests
     End Sub
 
     <Fact>
-    Public Sub P4_ReopenFillsTheFormFromASavedActivity()
+    Public Sub ReopenFillsTheFormFromASavedActivity()
         Dim activity As New WorkflowPart With {.WorkflowEnabled = False, .LogMessage = "saved", .ControlTitle = "Title", .FunctionText = "1 + 1", .DestinationType = "WorkflowData", .Destination = "Sum"}
         Dim part As New UIpart
         part.LoadActivitySettings(activity)
@@ -84,7 +84,7 @@ Public Class SettingsFormTests
     End Sub
 
     <Fact>
-    Public Sub P5_PersistAndRestoreCarryEveryRow()
+    Public Sub PersistAndRestoreCarryEveryRow()
         Dim first As UIpart = PostedPart("Left(FirstName, 1)", "Target", "False")
         first.ValidateInputs()
         Dim saved As ActivitySettingsPartData = first.PersistSettings()
@@ -106,7 +106,7 @@ Public Class SettingsFormTests
     End Sub
 
     <Fact>
-    Public Sub P6_SwitchModeDisablesInViewAndEnablesInEdit()
+    Public Sub SwitchModeDisablesInViewAndEnablesInEdit()
         Dim part As New UIpart
         part.SwitchMode(ActivitySettingsPartMode.View)
         Assert.All(ROWS, Sub(row) Assert.False(CType(part.FindControl(row), WebControl).Enabled))
@@ -115,7 +115,7 @@ Public Class SettingsFormTests
     End Sub
 
     <Fact>
-    Public Sub P7_TitleAddsTheControlTitle()
+    Public Sub TitleAddsTheControlTitle()
         Assert.Equal(UIpart.WF_TITLE, New UIpart().Title)
         Assert.Equal(UIpart.WF_TITLE & ": Account name", PostedPart("1").Title)
         Dim untitled As UIpart = PostedPart("1")

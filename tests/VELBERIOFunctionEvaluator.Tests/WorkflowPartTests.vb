@@ -4,7 +4,7 @@ Imports Microsoft.ResourceManagement.WebServices.WSResourceManagement
 Imports Microsoft.ResourceManagement.Workflow.Activities
 
 ''' <summary>
-''' Jobs S1-S9, L10 and L13: WorkflowPart run for a request on a target, loaded and started as the
+''' WorkflowPart run for a request on a target, loaded and started as the
 ''' example service host does it.
 ''' </summary>
 Public Class WorkflowPartTests
@@ -82,14 +82,14 @@ Public Class WorkflowPartTests
     End Function
 
     <Fact>
-    Public Sub S1_TargetSingleValueIsWrittenAsTheTargetSpellsIt()
+    Public Sub TargetSingleValueIsWrittenAsTheTargetSpellsIt()
         RunHost("Toupper(LastName) & ', ' & FirstName", "Target", "lastname")
         Assert.Equal("SMITH, John", John()("LastName"))
         Assert.Null(John()("lastname"))
     End Sub
 
     <Fact>
-    Public Sub S2_WorkflowDataDestination()
+    Public Sub WorkflowDataDestination()
         Dim fault As Exception = Nothing
         Dim workflow As SequentialWorkflow = RunHost("Left(FirstName, 2)", "WorkflowData", "short", fault:=fault)
         Assert.Null(fault)
@@ -98,20 +98,20 @@ Public Class WorkflowPartTests
     End Sub
 
     <Fact>
-    Public Sub S3_TargetMultiValueInsertsMissingAndRemovesExtraValues()
+    Public Sub TargetMultiValueInsertsMissingAndRemovesExtraValues()
         RunHost("AppendValueToList(RemoveValueFromList(ProxyAddresses, 'A'), 'c')", "Target", "proxyaddresses")
         Assert.Equal({"B", "c"}, CType(John()("ProxyAddresses"), List(Of String)).ToArray)
     End Sub
 
     <Fact>
-    Public Sub S3_NoDifferenceFallsToWorkflowData()
+    Public Sub NoDifferenceFallsToWorkflowData()
         Dim workflow As SequentialWorkflow = RunHost("AppendValueToList(ProxyAddresses, 'b')", "Target", "ProxyAddresses")
         Assert.Equal({"a", "B"}, CType(John()("ProxyAddresses"), List(Of String)).ToArray)
         Assert.Equal({"a", "b"}, CType(workflow.WorkflowDictionary("ProxyAddresses"), List(Of String)).ToArray)
     End Sub
 
     <Fact>
-    Public Sub S4_RequestValuesOfEachTypeFeedTheFunction()
+    Public Sub RequestValuesOfEachTypeFeedTheFunction()
         Dim parameters As String = Parameter("Department", "Modify", "xsd:string", "Sales") &
             Parameter("Active", "Modify", "xsd:boolean", "True") &
             Parameter("Hired", "Modify", "xsd:dateTime", "2024-01-31T12:30:45.123Z") &
@@ -123,7 +123,7 @@ Public Class WorkflowPartTests
     End Sub
 
     <Fact>
-    Public Sub S4_ModesAndDeletesGiveTheRequestType()
+    Public Sub ModesAndDeletesGiveTheRequestType()
         Dim parameters As String = Parameter("A", "Insert", "xsd:string", "x") & Parameter("B", "Modify", "xsd:string", "x") &
             Parameter("C", "Remove", "xsd:string", "x") & Parameter("D", "Add", "xsd:string", "x") &
             Parameter("FirstName", "Modify") & Parameter("E", Nothing, "xsd:string", "x", "Create")
@@ -132,7 +132,7 @@ Public Class WorkflowPartTests
     End Sub
 
     <Fact>
-    Public Sub S4_RequestValueFallsBackToTheTargetAndUnknownModesFail()
+    Public Sub RequestValueFallsBackToTheTargetAndUnknownModesFail()
         Assert.Equal("Smith", RunToWorkflowData("RequestValue(LastName)"))
         Dim fault As Exception = Nothing
         RunHost("FirstName", "WorkflowData", "result", Parameter("A", "Replace", "xsd:string", "x"), fault:=fault)
@@ -142,18 +142,18 @@ Public Class WorkflowPartTests
     End Sub
 
     <Fact>
-    Public Sub S4_CreateWithoutActionWorkflowInstancesSkipsTheTargetRead()
+    Public Sub CreateWithoutActionWorkflowInstancesSkipsTheTargetRead()
         Assert.Equal("False", RunToWorkflowData("ToString(IsPresent(FirstName))", "", "Create", False))
         Assert.Equal("True", RunToWorkflowData("ToString(IsPresent(FirstName))", "", "Create", True))
     End Sub
 
     <Fact>
-    Public Sub S5_TargetLookupsAreResolvedAndUnescaped()
+    Public Sub TargetLookupsAreResolvedAndUnescaped()
         Assert.Equal("John & Sons / #No value for Nickname#", RunToWorkflowData("[//Target/DisplayName] & ' / ' & [//Target/Nickname]"))
     End Sub
 
     <Fact>
-    Public Sub S6_ReferencesReadTheReferencedObject()
+    Public Sub ReferencesReadTheReferencedObject()
         Assert.Equal("Mary Jones <mary@x.com>", RunToWorkflowData("Manager/DisplayName & ' <' & Manager/Email & '>'"))
         Dim fault As Exception = Nothing
         RunHost("FirstName/DisplayName", "WorkflowData", "result", fault:=fault)
@@ -161,7 +161,7 @@ Public Class WorkflowPartTests
     End Sub
 
     <Fact>
-    Public Sub S7_DisabledActivityOnlyLogs()
+    Public Sub DisabledActivityOnlyLogs()
         IO.File.WriteAllText(CONTROL_FILE, "<VELBERIO><FenvaRa_Function_Evaluator><LoggingLevel>Information</LoggingLevel></FenvaRa_Function_Evaluator></VELBERIO>")
         Dim fault As Exception = Nothing
         Dim workflow As SequentialWorkflow = RunHost("Error('evaluated')", "Target", "FirstName", enabled:=False, fault:=fault)
@@ -172,7 +172,7 @@ Public Class WorkflowPartTests
     End Sub
 
     <Fact>
-    Public Sub S8_FaultsEndTheWorkflowWithTheirMessage()
+    Public Sub FaultsEndTheWorkflowWithTheirMessage()
         Dim fault As Exception = Nothing
         RunHost("If(IsPresent(LastName), Error('employeeID missing'), 'x')", "Target", "FirstName", fault:=fault)
         Assert.Equal("employeeID missing", fault.Message)
@@ -182,7 +182,7 @@ Public Class WorkflowPartTests
     End Sub
 
     <Fact>
-    Public Sub S9_ControlFileIsCreatedAndSetsTheTraceLevel()
+    Public Sub ControlFileIsCreatedAndSetsTheTraceLevel()
         IO.File.Delete(CONTROL_FILE)
         Dim marker As String = Guid.NewGuid.ToString
         RunHost("'" & marker & "'", "WorkflowData", "result")
@@ -197,7 +197,7 @@ Public Class WorkflowPartTests
     End Sub
 
     <Fact>
-    Public Sub L10_ExtensionFunctionsLoadFromTheListedAssemblies()
+    Public Sub ExtensionFunctionsLoadFromTheListedAssemblies()
         Dim extension As String = GetType(TestExtension.GreetingExtension).Assembly.Location
         IO.File.Copy(extension, "C:\FIM\Service\TestExtension.dll", True)
         TestFolder.WriteFile("C:\FIMProject\VELBERIO.FunctionExtensions.xml", "<VELBERIO><Extension>TestExtension.dll</Extension></VELBERIO>")
@@ -214,7 +214,7 @@ Public Class WorkflowPartTests
     End Sub
 
     <Fact>
-    Public Sub L13_ReadDataAndObjectsThroughTheAutomationExport()
+    Public Sub ReadDataAndObjectsThroughTheAutomationExport()
         Assert.Equal("mary@x.com", RunToWorkflowData("ReadData('Person', 'DisplayName', 'mary jones', 'Email')"))
         ' Mary comes after a Person without a DisplayName and before a second Mary Jones.
         Dim maryJones As ResourceType = ServiceStore.Resources(New Guid(MARY))
