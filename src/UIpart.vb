@@ -156,12 +156,12 @@ Public Class UIpart
   '--------------------------------------------------------------------------------------------------------------------
   Public Overrides Sub SwitchMode(ByVal mode As ActivitySettingsPartMode)
     ' View mode disables every control; any other mode enables them all.
-    Dim modeEnabled As Boolean = (mode = ActivitySettingsPartMode.View)
+    Dim viewMode As Boolean = (mode = ActivitySettingsPartMode.View)
     '
     loadControls()
     '
     For Each item As UIClass In _controlList
-      item.Enabled = Not modeEnabled
+      item.Enabled = Not viewMode
     Next
 
   End Sub

@@ -39,7 +39,7 @@ Public Class WorkflowPart
     Private sequenceActivity2 As System.Workflow.Activities.SequenceActivity
     Private sequenceActivity1 As System.Workflow.Activities.SequenceActivity
     Private ifElseBranchActivity2 As System.Workflow.Activities.IfElseBranchActivity
-    Private isNotCreateOptionation As System.Workflow.Activities.IfElseBranchActivity
+    Private isNotCreateOperation As System.Workflow.Activities.IfElseBranchActivity
     Private ExceptionDetected As System.Workflow.Activities.CodeActivity
     Private WorkflowDisabled As System.Workflow.Activities.CodeActivity
     Private ifUpdateTarget As System.Workflow.Activities.IfElseActivity
@@ -87,7 +87,7 @@ Public Class WorkflowPart
         Me.sequenceActivity2 = New System.Workflow.Activities.SequenceActivity
         Me.sequenceActivity1 = New System.Workflow.Activities.SequenceActivity
         Me.ifElseBranchActivity2 = New System.Workflow.Activities.IfElseBranchActivity
-        Me.isNotCreateOptionation = New System.Workflow.Activities.IfElseBranchActivity
+        Me.isNotCreateOperation = New System.Workflow.Activities.IfElseBranchActivity
         Me.ExceptionDetected = New System.Workflow.Activities.CodeActivity
         Me.WorkflowDisabled = New System.Workflow.Activities.CodeActivity
         Me.ifUpdateTarget = New System.Workflow.Activities.IfElseActivity
@@ -193,12 +193,12 @@ Public Class WorkflowPart
         '
         Me.ifElseBranchActivity2.Name = "ifElseBranchActivity2"
         '
-        'isNotCreateOptionation
+        'isNotCreateOperation
         '
-        Me.isNotCreateOptionation.Activities.Add(Me.readTarget)
-        AddHandler CodeCondition2.Condition, AddressOf Me.isNotCreateOptionationCode
-        Me.isNotCreateOptionation.Condition = CodeCondition2
-        Me.isNotCreateOptionation.Name = "isNotCreateOptionation"
+        Me.isNotCreateOperation.Activities.Add(Me.readTarget)
+        AddHandler CodeCondition2.Condition, AddressOf Me.isNotCreateOperationCode
+        Me.isNotCreateOperation.Condition = CodeCondition2
+        Me.isNotCreateOperation.Name = "isNotCreateOperation"
         '
         'ExceptionDetected
         '
@@ -242,7 +242,7 @@ Public Class WorkflowPart
         '
         'ifElseActivity1
         '
-        Me.ifElseActivity1.Activities.Add(Me.isNotCreateOptionation)
+        Me.ifElseActivity1.Activities.Add(Me.isNotCreateOperation)
         Me.ifElseActivity1.Activities.Add(Me.ifElseBranchActivity2)
         Me.ifElseActivity1.Name = "ifElseActivity1"
         '
@@ -662,7 +662,7 @@ Public Class WorkflowPart
     ''' When the request carries action workflow instances the target is always read; otherwise it
     ''' is read for every operation except Create.
     ''' </summary>
-    Private Sub isNotCreateOptionationCode(ByVal sender As System.Object, ByVal e As System.Workflow.Activities.ConditionalEventArgs)
+    Private Sub isNotCreateOperationCode(ByVal sender As System.Object, ByVal e As System.Workflow.Activities.ConditionalEventArgs)
         If Not CurrentRequest.ActionWorkflowInstances Is Nothing Then
             e.Result = True
         Else
@@ -698,7 +698,7 @@ Public Class WorkflowPart
             ' the function uses. The loops below turn their keys into work queues.
             Me._exp = Me._exp.ParseExpression(FunctionText, False)
             Me._xpathExpression = New Microsoft.VisualBasic.Collection
-            Dim tempCollection As New System.Collections.Hashtable
+            Dim placeholders As New System.Collections.Hashtable
             logging.log("Collecting xpath expressions", LoggingClass.LoggingLevelEnum.Information)
             For Each xpathEx As String In Me._xpathVariables.Keys
                 logging.log(vbTab & "'" + xpathEx + "'", LoggingClass.LoggingLevelEnum.Information)
@@ -719,7 +719,7 @@ Public Class WorkflowPart
                             ' "[//Target/Department]" gives "Department" once the "]" is removed.
                             If Me._exp.getVariable(targetAttributeName).value.ToString.StartsWith("#No value for ") Then
                                 load = False
-                                tempCollection.Add(xpathEx, "#No value for " + targetAttributeName + "#")
+                                placeholders.Add(xpathEx, "#No value for " + targetAttributeName + "#")
                             End If
                         End If
                     End If
@@ -732,8 +732,8 @@ Public Class WorkflowPart
             Next
             ' The placeholders are written after the loop because assigning into _xpathVariables
             ' while enumerating its Keys would invalidate the enumerator and throw.
-            For Each key As Object In tempCollection.Keys
-                Dim value As Object = tempCollection.Item(key)
+            For Each key As Object In placeholders.Keys
+                Dim value As Object = placeholders.Item(key)
                 Me._xpathVariables.Item(key) = value
             Next
             Me._referenceExpression = New Microsoft.VisualBasic.Collection

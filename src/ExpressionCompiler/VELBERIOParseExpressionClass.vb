@@ -693,7 +693,7 @@ Namespace ExpressionCompiler
 
 #Region "Variable parsing"
             ''' <summary>
-            ''' lookup operator details from the password
+            ''' lookup operator details from the operator type
             ''' </summary>
             Friend Function LookupOperatorType(ByVal opType As OpTypes) As OperatorObject
                 Dim Found As Boolean
@@ -1518,7 +1518,7 @@ Namespace ExpressionCompiler
                 For Each node1 As XmlNode In doc.SelectSingleNode("VELBERIO")
                     Dim path As String = getFIMSerrviceFolder() & node1.InnerText
                     Try
-                        Dim newName As Object = Nothing
+                        Dim extensionObject As Object = Nothing
                         Dim assembly As System.Reflection.Assembly
                         Try
                             assembly = System.Reflection.Assembly.LoadFrom(path)
@@ -1539,14 +1539,14 @@ Namespace ExpressionCompiler
                         For Each t1 As Type In assembly.GetExportedTypes
                             If t1.GetInterface(GetType(IT4FIMFunctionExtension).FullName) IsNot Nothing Then
                                 found = 1
-                                newName = assembly.CreateInstance(t1.FullName)
+                                extensionObject = assembly.CreateInstance(t1.FullName)
                                 Exit For
                             End If
                         Next
-                        If newName IsNot Nothing Then
+                        If extensionObject IsNot Nothing Then
                             ' Only the first exported type that implements IT4FIMFunctionExtension
                             ' is created; other exported types are left alone.
-                            Dim funExtension As IT4FIMFunctionExtension = newName
+                            Dim funExtension As IT4FIMFunctionExtension = extensionObject
                             Dim newOperators As List(Of VELBERIOFunctionExtensionDescriptionClass)
                             If mWorkflowPart Is Nothing Then
                                 newOperators = funExtension.getInterface(Nothing)
@@ -2234,7 +2234,7 @@ Namespace ExpressionCompiler
             Dim returnValType As AttributeTypeEnum
             Select Case operatorType
                 Case OpTypes.opFunctionExtension
-                    Dim test As String = OperatorObj.Name
+                    Dim functionName As String = OperatorObj.Name
                     Dim returnObject1 As Object = Nothing
                     ' With zero parameters this declares an empty array, args1(-1).
                     Dim args1(paramList.Count - 1) As Object
@@ -2246,7 +2246,7 @@ Namespace ExpressionCompiler
 
                     ' The extension receives its lowercased registered name, so one object can
                     ' dispatch several functions by name.
-                    OperatorObj.FunctionExtension.execute(test, _
+                    OperatorObj.FunctionExtension.execute(functionName, _
                                             args1, _
                                             returnObject1, _
                                             returnValType)
@@ -2475,9 +2475,9 @@ Namespace ExpressionCompiler
                     ' when cond is true. The condition is converted late-bound, so a no-value
                     ' marker string as the condition throws. The result is typed String whatever
                     ' the branch value is.
-                    Dim if1 As Boolean = params(0).evaluateNow.value
-                    log(String.Format("If evaluates as ({0})", if1.ToString), LoggingClass.LoggingLevelEnum.Information)
-                    If if1 Then
+                    Dim condition As Boolean = params(0).evaluateNow.value
+                    log(String.Format("If evaluates as ({0})", condition.ToString), LoggingClass.LoggingLevelEnum.Information)
+                    If condition Then
                         returnVal.value = params(1).evaluateNow.value
                     Else
                         returnVal.value = params(2).evaluateNow.value
