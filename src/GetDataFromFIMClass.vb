@@ -110,10 +110,9 @@ Imports Microsoft.ResourceManagement.Automation.ObjectModel
                         ' The "urn:uuid:" prefix (9 characters) is cut off before parsing. A value
                         ' shorter than the prefix, or not a GUID, throws.
                         Dim myGuid As New System.Guid(thisAttribute.Value.Substring("urn:uuid:".Length))
-                        Dim myGuidString As System.Guid = myGuid
                         ' The GUID is rewritten in the default hyphenated lower-case form, for
                         ' example "0f8fad5b-d9cb-469f-a165-70867728950e".
-                        objectGUID = myGuidString.ToString
+                        objectGUID = myGuid.ToString
                 End Select
                 If objectDisplayName IsNot Nothing And objectGUID IsNot Nothing Then Exit For
             Next

@@ -88,8 +88,6 @@ Imports System.Threading
 
             Catch ex As System.Exception
                 Try
-                    Dim EventLog1 As System.Diagnostics.EventLog
-                    EventLog1 = New System.Diagnostics.EventLog()
                     'log the error in the event viewer
                     System.Diagnostics.EventLog.WriteEntry("FenvaRa Function Evaluator v4.0.0.1", String.Format("Problem writing to the log file '{0}' - {1}", logFileName, ex.Message), EventLogEntryType.Error)
                 Catch ex2 As Exception

@@ -50,10 +50,8 @@ Imports System.Xml
             ' an existing one.
             If Not System.IO.File.Exists(CONTROL_FILE_PATH_AND_NAME) Then
                 'Need to create the file
-                Dim xmlSrt As String = String.Format("<{0} />", XML_ROOT_NODE)
-                xmlDoc.LoadXml(xmlSrt)
+                xmlDoc.LoadXml(String.Format("<{0} />", XML_ROOT_NODE))
                 xmlDoc.Save(CONTROL_FILE_PATH_AND_NAME)
-                xmlDoc = Nothing
                 xmlDoc = New XmlDocument
                 xmlDoc.XmlResolver = Nothing
             End If

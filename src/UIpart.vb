@@ -87,7 +87,7 @@ Public Class UIpart
     '
     loadControls()
     '
-    UIEnabled.BooleanValue = CBool(workflowPart.WorkflowEnabled.ToString)
+    UIEnabled.BooleanValue = workflowPart.WorkflowEnabled
     UIlogging.StringValue = workflowPart.LogMessage
     UIFunctionText.StringValue = workflowPart.FunctionText
     UIDestinationType.StringValue = workflowPart.DestinationType

@@ -600,8 +600,7 @@ Public Class WorkflowPart
                         Select Case itemtype.ToLower
                             Case Is = "xsd:boolean"
                                 attributeType = AttributeTypeEnum.Boolean
-                                Dim booleanValue As Boolean = (svalue.ToLower = "true")
-                                value = booleanValue
+                                value = (svalue.ToLower = "true")
                             Case Is = "xsd:datetime"
                                 ' Everything from the first "." on is dropped, e.g.
                                 ' "12:30:45.123Z" keeps "12:30:45", so ParseExact sees whole
@@ -609,23 +608,19 @@ Public Class WorkflowPart
                                 Dim theTime() As String = svalue.Split("."c)
                                 Dim Timestr As String = theTime(0)
                                 attributeType = AttributeTypeEnum.DateTime
-                                Dim dateTimeValue As DateTime = DateTime.ParseExact(Timestr, "yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture.DateTimeFormat)
-                                value = dateTimeValue
+                                value = DateTime.ParseExact(Timestr, "yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture.DateTimeFormat)
                             Case Is = "xsd:string"
                                 attributeType = AttributeTypeEnum.String
                                 value = svalue
                             Case Is = "q1:guid"
                                 attributeType = AttributeTypeEnum.Reference
-                                Dim referenceValue = New Guid(svalue)
-                                value = referenceValue
+                                value = New Guid(svalue)
                             Case Is = "xsd:base64binary"
                                 attributeType = AttributeTypeEnum.Binary
-                                Dim binaryValue As Byte() = System.Convert.FromBase64String(svalue)
-                                value = binaryValue
+                                value = System.Convert.FromBase64String(svalue)
                             Case Is = "xsd:long"
                                 attributeType = AttributeTypeEnum.Integer
-                                Dim intValue As Int64 = System.Convert.ToInt64(svalue)
-                                value = intValue
+                                value = System.Convert.ToInt64(svalue)
                             Case Else
                                 Throw New Exception(String.Format("No code for attribute conversion for type '{0}'", itemtype))
                         End Select
@@ -644,7 +639,6 @@ Public Class WorkflowPart
             Next
         Catch ex As Exception
             Dim msg = String.Format("Exception detected: '{0}' {1}", ex.Message, ex.StackTrace)
-            Dim evl = New EventLog
             Try
                 ' A failure to write the event log is swallowed so it cannot replace the
                 ' exception being reported.
@@ -733,8 +727,7 @@ Public Class WorkflowPart
             ' The placeholders are written after the loop because assigning into _xpathVariables
             ' while enumerating its Keys would invalidate the enumerator and throw.
             For Each key As Object In placeholders.Keys
-                Dim value As Object = placeholders.Item(key)
-                Me._xpathVariables.Item(key) = value
+                Me._xpathVariables.Item(key) = placeholders.Item(key)
             Next
             Me._referenceExpression = New Microsoft.VisualBasic.Collection
             logging.log("Collecting reference expressions", LoggingClass.LoggingLevelEnum.Information)
@@ -996,7 +989,6 @@ Public Class WorkflowPart
 
     Private Sub ExceptionDetected_ExecuteCode(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Dim msg = String.Format("Exception detected: '{0}' {1}", Me.faultHandlerActivity1.Fault.Message, Me.faultHandlerActivity1.Fault.StackTrace)
-        Dim evl = New EventLog
         logging.log(msg, LoggingClass.LoggingLevelEnum.Information)
         Try
             ' A failure to write the event log is swallowed so it cannot replace the fault being

@@ -146,8 +146,7 @@ Namespace ExpressionCompiler
         ''' Compiles an expression and returns an instance of the class
         '''</summary>
         Public Function ParseExpression(ByVal Exp As String, ByVal dontCompile As Boolean) As VELBERIOParseExpressionClass
-            Dim in1 As New InputStream(Me, Exp)
-            mInputStream = in1
+            mInputStream = New InputStream(Me, Exp)
 
             ' Only the text is stored and no tree is built. expressionStr and ToString read it
             ' from this node.
@@ -166,8 +165,7 @@ Namespace ExpressionCompiler
                 If tree IsNot Nothing Then tree.mInputStream = mInputStream
                 Return tree
             Catch ex As Exception
-                Dim errorMessage As String = ""
-                errorMessage = "Error: " + ex.Message + vbCrLf
+                Dim errorMessage As String = "Error: " + ex.Message + vbCrLf
                 errorMessage += "Characters read: " + mInputStream.charactersReadSoFar
 
                 ' The original exception type is replaced, so callers see only the message plus
@@ -304,7 +302,7 @@ Namespace ExpressionCompiler
             Function toBoolean() As Boolean
                 ' Any non-zero integer is true. The string "0" is false, and a non-numeric string
                 ' throws in toInteger.
-                Return IIf(toInteger() <> 0, True, False)
+                Return toInteger() <> 0
             End Function
         End Class
 
@@ -1535,10 +1533,8 @@ Namespace ExpressionCompiler
                                 Throw
                             End If
                         End Try
-                        Dim found As Integer = 0
                         For Each t1 As Type In assembly.GetExportedTypes
                             If t1.GetInterface(GetType(IT4FIMFunctionExtension).FullName) IsNot Nothing Then
-                                found = 1
                                 extensionObject = assembly.CreateInstance(t1.FullName)
                                 Exit For
                             End If
@@ -1796,7 +1792,7 @@ Namespace ExpressionCompiler
         End Function
 
         Function Exp2() As VELBERIOParseExpressionClass
-            Dim Tree1 As VELBERIOParseExpressionClass = createNewVELBERIOParseExpressionClass()
+            Dim Tree1 As VELBERIOParseExpressionClass
             Dim Tree2 As VELBERIOParseExpressionClass
             Tree1 = Exp3()
             Dim Sym As Symbol = mInputStream.GetSymbol()
@@ -1815,7 +1811,7 @@ Namespace ExpressionCompiler
         End Function
 
         Function Exp3() As VELBERIOParseExpressionClass
-            Dim Tree1 As VELBERIOParseExpressionClass = createNewVELBERIOParseExpressionClass(), Tree2 As VELBERIOParseExpressionClass
+            Dim Tree1 As VELBERIOParseExpressionClass, Tree2 As VELBERIOParseExpressionClass
             Tree1 = Exp4()
             Dim Sym As Symbol = mInputStream.GetSymbol()
             Do While (Sym.SymbolType = SymbolTypes.Operator) And (Sym.opType = OpTypes.opEqual Or Sym.opType = OpTypes.opLessThan Or Sym.opType = OpTypes.opGreaterThan Or Sym.opType = OpTypes.opLessEqual Or Sym.opType = OpTypes.opGreaterEqual Or Sym.opType = OpTypes.opNotEqual)
@@ -1834,7 +1830,7 @@ Namespace ExpressionCompiler
 
         Function Exp4() As VELBERIOParseExpressionClass
 
-            Dim Tree1 As VELBERIOParseExpressionClass = createNewVELBERIOParseExpressionClass(), Tree2 As VELBERIOParseExpressionClass
+            Dim Tree1 As VELBERIOParseExpressionClass, Tree2 As VELBERIOParseExpressionClass
 
             Tree1 = Vars()
 
@@ -2159,49 +2155,48 @@ Namespace ExpressionCompiler
         ''' </summary>
         ''' <remarks>throwns exceptions for some conversions</remarks>
         Private Function convertToString(ByVal exp As ExpressionParserNode) As ExpressionParserNode
-            Dim Exp1 As ExpressionParserNode = exp
-            Select Case Exp1.ValueType
+            Select Case exp.ValueType
                 Case AttributeTypeEnum.String
-                    Return Exp1
+                    Return exp
                 Case AttributeTypeEnum.Integer
                     Try
-                        Exp1.value = Convert.ToString(CLng(Exp1.value))
-                        Exp1.ValueType = AttributeTypeEnum.String
-                        Return Exp1
+                        exp.value = Convert.ToString(CLng(exp.value))
+                        exp.ValueType = AttributeTypeEnum.String
+                        Return exp
                     Catch ex As Exception
                     End Try
                 Case AttributeTypeEnum.Boolean
                     Dim tmp As String = ""
-                    Select Case CBool(Exp1.value)
+                    Select Case CBool(exp.value)
                         Case False
                             tmp = "False"
                         Case True
                             tmp = "True"
                     End Select
-                    Exp1.value = tmp
-                    Exp1.ValueType = AttributeTypeEnum.String
-                    Return Exp1
+                    exp.value = tmp
+                    exp.ValueType = AttributeTypeEnum.String
+                    Return exp
                 Case AttributeTypeEnum.Reference
-                    If Exp1.value.GetType.ToString = "System.Guid" Then
-                        Dim tmp As Guid = Exp1.value
-                        Exp1.value = tmp.ToString
-                        Exp1.ValueType = AttributeTypeEnum.String
-                        Return Exp1
+                    If exp.value.GetType.ToString = "System.Guid" Then
+                        Dim tmp As Guid = exp.value
+                        exp.value = tmp.ToString
+                        exp.ValueType = AttributeTypeEnum.String
+                        Return exp
                     End If
-                    Dim tmpId As UniqueIdentifier = Exp1.value
-                    Exp1.value = tmpId.GetGuid.ToString
-                    Exp1.ValueType = AttributeTypeEnum.String
-                    Return Exp1
+                    Dim tmpId As UniqueIdentifier = exp.value
+                    exp.value = tmpId.GetGuid.ToString
+                    exp.ValueType = AttributeTypeEnum.String
+                    Return exp
                 Case AttributeTypeEnum.DateTime
                     Try
-                        Dim tmp As DateTime = Exp1.value
-                        Exp1.value = tmp.ToString(DATE_FORMAT)
-                        Exp1.ValueType = AttributeTypeEnum.String
-                        Return Exp1
+                        Dim tmp As DateTime = exp.value
+                        exp.value = tmp.ToString(DATE_FORMAT)
+                        exp.ValueType = AttributeTypeEnum.String
+                        Return exp
                     Catch ex As Exception
                     End Try
             End Select
-            Dim message As String = String.Format("Unable to convert '{0}' to an string, it is of type '{1}'", Exp1.value, Exp1.ValueType.ToString)
+            Dim message As String = String.Format("Unable to convert '{0}' to an string, it is of type '{1}'", exp.value, exp.ValueType.ToString)
             log(message, LoggingClass.LoggingLevelEnum.Errors)
             Throw New Exception(message)
         End Function
@@ -2210,19 +2205,18 @@ Namespace ExpressionCompiler
         ''' convert a node to an integer type  - can throw exception for some conversions
         ''' </summary>
         Private Function convertToInt(ByVal exp As ExpressionParserNode) As ExpressionParserNode
-            Dim Exp1 As ExpressionParserNode = exp
-            Select Case Exp1.ValueType
+            Select Case exp.ValueType
                 Case AttributeTypeEnum.Integer
-                    Return Exp1
+                    Return exp
                 Case AttributeTypeEnum.String
                     Try
-                        Exp1.value = Convert.ToInt64(CStr(Exp1.value))
-                        Exp1.ValueType = AttributeTypeEnum.Integer
-                        Return Exp1
+                        exp.value = Convert.ToInt64(CStr(exp.value))
+                        exp.ValueType = AttributeTypeEnum.Integer
+                        Return exp
                     Catch ex As Exception
                     End Try
             End Select
-            Throw New Exception(String.Format("Unable to convert '{0}' to an integer, it is of type '{1}'", Exp1.value, Exp1.ValueType.ToString))
+            Throw New Exception(String.Format("Unable to convert '{0}' to an integer, it is of type '{1}'", exp.value, exp.ValueType.ToString))
         End Function
 
         ''' <summary>
@@ -2726,7 +2720,6 @@ Namespace ExpressionCompiler
                         params(index) = param.evaluateNow.value
                         index += 1
                     Next
-                    Dim v0 As String = params(0)
                     returnVal.ValueType = AttributeTypeEnum.String
                     returnVal.value = passwordGenerator.generate(CBool(params(0)), CBool(params(1)), CBool(params(2)), CBool(params(3)), CBool(params(4)), CStr(params(5)), CInt(params(6)))
 
@@ -2768,9 +2761,8 @@ Namespace ExpressionCompiler
                     End If
                     ' Takes the InnerText of the first matching node; an attribute node gives its
                     ' value.
-                    Dim returnValStr As String = node1.InnerText
                     returnVal.ValueType = AttributeTypeEnum.String
-                    returnVal.value = returnValStr
+                    returnVal.value = node1.InnerText
 
                 Case OpTypes.opNot
                     Dim index As Integer = 0
@@ -2817,8 +2809,7 @@ Namespace ExpressionCompiler
         ''' convert a date to  a date format where year=4digits, month=2digits, day=2digits, hour=2digits,second=2digits
         ''' </summary>
         Private Function convertDateToFIMFormat(ByVal dt As DateTime) As DateTime
-            Dim tmp As String = dt.ToString(DATE_FORMAT)
-            Return DateTime.ParseExact(tmp, DATE_FORMAT, CultureInfo.CurrentCulture.DateTimeFormat)
+            Return DateTime.ParseExact(dt.ToString(DATE_FORMAT), DATE_FORMAT, CultureInfo.CurrentCulture.DateTimeFormat)
         End Function
 
         ''' <summary>
