@@ -2501,7 +2501,6 @@ Namespace ExpressionCompiler
                     Dim str As String = v(1)
                     Dim caseInsensitive As Boolean = v(2)
 
-                    returnVal = New ExpressionParserNode
                     returnVal.ValueType = AttributeTypeEnum.Boolean
                     returnVal.value = False
 
@@ -2540,7 +2539,6 @@ Namespace ExpressionCompiler
 
                     newList.Add(appendStr)
 
-                    returnVal = New ExpressionParserNode
                     returnVal.ValueType = AttributeTypeEnum.List
                     returnVal.value = newList
 
@@ -2562,7 +2560,6 @@ Namespace ExpressionCompiler
                         End If
                     Next
 
-                    returnVal = New ExpressionParserNode
                     returnVal.ValueType = AttributeTypeEnum.List
                     returnVal.value = newList
 
