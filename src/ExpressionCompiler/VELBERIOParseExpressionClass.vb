@@ -2945,11 +2945,11 @@ Namespace ExpressionCompiler
                     Throw
                 End Try
                 Dim str As String
-                Dim fimUniquePassWordDatabase As String = "T4FIMdatabase"
+                Dim fimUniqueStringDatabase As String = "T4FIMdatabase"
                 Dim fimDatabaseServer As String = getFIMserviceDatabaseServer()
                 Dim fimserviceAccountName As String = getFIMserviceAccountName()
                 str = String.Format("Initial Catalog={0}; Data Source={1}; Integrated Security=SSPI;", _
-                    fimUniquePassWordDatabase, _
+                    fimUniqueStringDatabase, _
                     fimDatabaseServer)
                 Try
                     db = New SqlConnection(str)
